@@ -136,4 +136,29 @@ Module 初期設定
         Next
         Return read_count
     End Function
+
+    ''' <summary>
+    ''' ch_sid.txt has one station a line: jkid, nid, sid, chiiki and jigyousha, tab-separated.
+    ''' Numbers may be written as "0x0400" or "1024". An unreadable file leaves ch_list empty.
+    ''' </summary>
+    Public Sub ch_sid_load()
+        Dim lines() As String = file2line("ch_sid.txt", "UTF-8")
+        Dim list As New List(Of sidstructure)
+        If lines Is Nothing Then
+            log1write("ch_sid.txtの読み込みに失敗しました。")
+        Else
+            For Each line As String In lines
+                Dim h() As String = line.Split(CChar(vbTab))
+                If h.Length < 5 Then Continue For
+                Dim ch As sidstructure
+                ch.jkid = h16_10(h(0))
+                ch.nid = h16_10(h(1))
+                ch.sid = h16_10(h(2))
+                ch.chiiki = trim8(h(3))
+                ch.jigyousha = trim8(h(4))
+                list.Add(ch)
+            Next
+        End If
+        ch_list = list.ToArray()
+    End Sub
 End Module

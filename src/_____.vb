@@ -64,7 +64,7 @@ Module ライブラリ
     ''' Example: "a&lt;b&gt;c" with "&lt;" and "&gt;" gives "b". Returns "" when either string is
     ''' missing, when endstr starts beyond endpos, or when startpos is out of range.
     ''' </summary>
-    Public Function Instr_pickup(ByRef strdat As String, ByVal findstr As String, ByVal endstr As String, ByVal startpos As Integer, Optional ByVal endpos As Integer = 2147483647)
+    Public Function Instr_pickup(ByRef strdat As String, ByVal findstr As String, ByVal endstr As String, Optional ByVal startpos As Integer = 0, Optional ByVal endpos As Integer = 2147483647)
         Dim i As Integer
         Dim j As Integer
         Dim res As String = ""
@@ -200,6 +200,41 @@ Module ライブラリ
         End If
         Return h
     End Function
+
+    Public Function file_exist(ByVal path As String) As Integer
+        If File.Exists(path) Then Return 1
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Returns Nothing when the file can't be read.
+    ''' </summary>
+    Public Function file2line(ByVal path As String, ByVal encode As String) As String()
+        Try
+            Return File.ReadAllLines(path, Encoding.GetEncoding(encode))
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Returns "" when the file can't be read.
+    ''' </summary>
+    Public Function file2str(ByVal path As String, ByVal encode As String) As String
+        Try
+            Return File.ReadAllText(path, Encoding.GetEncoding(encode))
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    Public Sub str2file(ByVal path As String, ByVal s As String, ByVal encode As String)
+        Try
+            File.WriteAllText(path, s, Encoding.GetEncoding(encode))
+        Catch ex As Exception
+            log1write(path & "の書き込みに失敗しました。" & ex.Message)
+        End Try
+    End Sub
 
     Public Function countstr(ByVal html As String, ByVal s As String) As Integer
         Dim count As Integer = 0
