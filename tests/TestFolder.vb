@@ -16,6 +16,55 @@ Public Class TestFolder
         共通変数.reserve_list = Nothing
         共通変数.edcb_flag13_ng = Nothing
         共通変数.past_comment = -10
+        共通変数.first_comment_on = 0
+        共通変数.jkl_fullwrite = 0
+        共通変数.margin_seconds = 0
+        共通変数.margin_seconds_end = 0
+        共通変数.MEM_WRITE = 0
+        共通変数.Apri_END = 0
+        共通変数.ns = New nsstructure(共通変数.ns_volume) {}
+        共通変数.ns_e = New Integer(共通変数.ns_volume) {}
+    End Sub
+
+    Private Shared service_started As Boolean
+
+    ''' <summary>
+    ''' Starts the comment-service stand-in once, on free ports, and points the program's getflv
+    ''' requests at it as http_proxy does.
+    ''' </summary>
+    Public Shared Sub StartService()
+        If Not service_started Then
+            JkServer.JkServer.Start(0, 0)
+            service_started = True
+        End If
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & JkServer.JkServer.HttpPort)
+    End Sub
+
+    ''' <summary>
+    ''' Posts a chat to the channel's current thread, as a viewer would.
+    ''' </summary>
+    Public Shared Sub Post(ByVal channel As Integer, ByVal ParamArray texts() As String)
+        Using client As New Net.Sockets.TcpClient("127.0.0.1", JkServer.JkServer.XmlPort)
+            For Each text As String In texts
+                Dim data As Byte() = Encoding.UTF8.GetBytes("<chat thread=""" & JkServer.JkServer.ThreadOf(channel, Now) & """ mail=""184"" user_id=""tester"">" & text & "</chat>" & vbNullChar)
+                client.GetStream().Write(data, 0, data.Length)
+            Next
+        End Using
+    End Sub
+
+    Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer)
+        Dim limit As Date = Now.AddSeconds(seconds)
+        Do Until condition()
+            Assert.True(Now < limit, "timed out")
+            Threading.Thread.Sleep(100)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Runs one tick of Form1's timer, as the running program does each second.
+    ''' </summary>
+    Public Shared Sub Tick(ByVal f As NicojCatch.Form1)
+        GetType(NicojCatch.Form1).GetMethod("Timer1_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
     End Sub
 
     Public Sub Write(ByVal name As String, ByVal text As String, Optional ByVal encode As String = "shift_jis")

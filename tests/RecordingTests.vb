@@ -1,0 +1,57 @@
+Public Class RecordingTests
+    <Fact>
+    Public Sub ReservationInItsWindowIsRecordedToTxtAndJkl()
+        Dim t As New TestFolder()
+        TestFolder.StartService()
+        t.WriteIni("first_comment_on=1", "jkl_fullwrite=1", "MEM_WRITE=1")
+        Dim start As Date = Now.AddSeconds(-30)
+        t.Write("reserve.txt", TestFolder.ReserveLine(start.ToString("yyyy\/MM\/dd"), start.ToString("HH\:mm\:ss"), "0:00:36", "録画テスト", "ＮＨＫ総合", 1024))
+        ch_sid_load()
+        set_parameter()
+        Dim f As New NicojCatch.Form1()
+        multi_init()
+        f.read_reservetxt()
+        TestFolder.Tick(f)
+        TestFolder.WaitFor(Function() 共通変数.logtext1.Contains("ニコニコ実況コメントを取得中"), 15)
+        Threading.Thread.Sleep(500)
+        TestFolder.Post(1, "一つ目", "二つ目")
+        TestFolder.WaitFor(Function() Directory.GetFiles(t.Path, "*.jkl").Length = 1 AndAlso File.ReadAllText(Directory.GetFiles(t.Path, "*.jkl")(0)).Contains("m_count"), 40)
+
+        Dim txt As String() = Directory.GetFiles(Path.Combine(t.Path, "jk1"), "*.txt")
+        Assert.Single(txt)
+        Dim lines As String() = File.ReadAllLines(txt(0))
+        Assert.Equal(3, lines.Length)
+        Assert.Contains("【ログ】", lines(0))
+        Assert.Contains(">一つ目</chat>", lines(1))
+        Assert.Contains(">二つ目</chat>", lines(2))
+        Dim first_date As String = Instr_pickup(lines(1), "date=""", """")
+        Assert.Equal(first_date & ".txt", Path.GetFileName(txt(0)))
+
+        Dim jkl As String = Directory.GetFiles(t.Path, "*.jkl")(0)
+        Assert.Contains("録画テスト [jk1]1024(", Path.GetFileName(jkl))
+        Dim index As String() = File.ReadAllLines(jkl)
+        Assert.Equal("<channel=""jk1"" m_count=""2"" m_start=""" & first_date & """ m_end=""" & Instr_pickup(lines(2), "date=""", """") & """>", index(0))
+        Assert.Equal(lines, index.Skip(1).Take(3).ToArray())
+        Assert.Contains("メモリ上のコメントデータを書き出しました", 共通変数.logtext1)
+        f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub FailedLookupLeavesTheSlotFailed()
+        Dim t As New TestFolder()
+        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & CType(closed.LocalEndpoint, Net.IPEndPoint).Port)
+        closed.Stop()
+        Dim f As New NicojCatch.Form1()
+        multi_init()
+        Dim now_time As Integer = time2unix(Now) - 32400
+        Dim slot As Integer = f.get_ns_number(1, now_time - 10, now_time + 2, 1024, "u1", "失敗")
+        Get_NicoJ_entry("失敗", "jk1", now_time - 10, now_time + 2, "", "", slot)
+        TestFolder.WaitFor(Function() 共通変数.logtext1.Contains("【取得失敗】"), 20)
+        Threading.Thread.Sleep(500)
+        Assert.Equal(-1, 共通変数.ns(slot).on1)
+        Assert.Equal(0, f.check_uid("u1"))
+        f.Dispose()
+    End Sub
+End Class
