@@ -603,7 +603,8 @@ Public Class Form1
 
         ' jkl_on.txt is written at shutdown and read from the current directory. A line is used
         ' only when jk number, sid, startt and endt all match exactly, so a stale line matches
-        ' only the same reservation.
+        ' only the same reservation. The start is compared without margin_seconds, which is picked
+        ' anew at each start when unset.
         line2 = CType(file2line("jkl_on.txt", "UTF-8"), String())
 
         jk_number = CInt(Val(jk_channel.Replace("jk", "")))
@@ -621,7 +622,7 @@ Public Class Form1
                 If h IsNot Nothing AndAlso h.Length = 5 Then
                     If jk_number = Val(h(0)) And _
                        sid = Val(h(1)) And _
-                       startt = Val(h(2)) And _
+                       startt + margin_seconds = Val(h(2)) And _
                        endt = Val(h(3)) _
                       Then
                         returnstr(0) = Trim(h(4))
@@ -750,7 +751,8 @@ Public Class Form1
             '実行中の番組をjkl_on.txtに書き出す
 
             Dim jkl_on As String = ""
-            ' Slots within broadcast time are saved as jk,sid,startt,endt,path lines that
+            ' Slots within broadcast time are saved as jk,sid,start,endt,path lines (the start
+            ' without margin_seconds) that
             ' check_jkl_file matches after a restart. When there are none, the existing file is
             ' left as it is.
             For ddd = 0 To ns_volume - 1
@@ -759,7 +761,7 @@ Public Class Form1
 
                     jkl_on += ns(ddd).jk_number.ToString + "," _
                             + ns(ddd).sid.ToString + "," _
-                            + ns(ddd).startt.ToString + "," _
+                            + (ns(ddd).startt + margin_seconds).ToString + "," _
                             + ns(ddd).endt.ToString + "," _
                             + ns(ddd).jklfilename + vbNewLine
 
