@@ -22,6 +22,7 @@ Public Class TestFolder
         共通変数.margin_seconds_end = 0
         共通変数.MEM_WRITE = 0
         共通変数.Apri_END = 0
+        共通変数.watcher = Nothing
         共通変数.ns = New nsstructure(共通変数.ns_volume) {}
         共通変数.ns_e = New Integer(共通変数.ns_volume) {}
     End Sub
@@ -52,10 +53,19 @@ Public Class TestFolder
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A reservation on the service id's channel that began some seconds ago.
+    ''' </summary>
+    Public Shared Function OnAirLine(ByVal title As String, ByVal sid As Integer, ByVal ago As Integer, ByVal length As Integer) As String
+        Dim start As Date = Now.AddSeconds(-ago)
+        Return ReserveLine(start.ToString("yyyy\/MM\/dd"), start.ToString("HH\:mm\:ss"), "0:" & (length \ 60).ToString("00") & ":" & (length Mod 60).ToString("00"), title, "", sid)
+    End Function
+
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer)
         Dim limit As Date = Now.AddSeconds(seconds)
         Do Until condition()
             Assert.True(Now < limit, "timed out")
+            Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(100)
         Loop
     End Sub
