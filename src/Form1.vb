@@ -569,7 +569,7 @@ Public Class Form1
         If next1.startt > tmp_now_time And next1.startt < 2147400000 Then
             log1write("次の予約: [" + CStr(unix2time(next1.startt + 32400)) + "] " + next1.title)
 
-            tmpbuf = "次の予約: " + unix2time(next1.startt + 32400).ToString("M/dd hh:mm") + " [" + next1.jk_channel + "] " + next1.title
+            tmpbuf = "次の予約: " + unix2time(next1.startt + 32400).ToString("M/dd HH:mm") + " [" + next1.jk_channel + "] " + next1.title
             ' NotifyIcon.Text rejects 64 or more characters, so the text is cut to 60 plus "..".
             If tmpbuf.Length > 60 Then
                 tmpbuf = tmpbuf.Substring(0, 60) + ".."

@@ -38,7 +38,7 @@ Public Class FormTests
         Assert.Equal("NicoJcatch", f.NotifyIcon1.Text)
         t.Write("reserve.txt", TestFolder.ReserveLine("2030/01/05", "21:00:00", "0:54:00", "次の番組", "ＮＨＫ総合", 1024))
         TestFolder.WaitFor(Function() 共通変数.logtext1.Contains("reserve.txtの変更を感知しました"), 15)
-        Assert.Equal("次の予約: 1/05 08:59 [jk1] 次の番組", f.NotifyIcon1.Text)
+        Assert.Equal("次の予約: 1/05 20:59 [jk1] 次の番組", f.NotifyIcon1.Text)
         TestFolder.WaitFor(Function() f.TextBox1.Text.Split(CChar(vbCr))(0).Contains("次の予約: ["), 5)
         f.Close()
     End Sub
