@@ -48,7 +48,7 @@ Public Class FormTests
         Dim t As New TestFolder()
         TestFolder.StartService()
         t.WriteIni("margin_seconds=3")
-        t.Write("reserve.txt", TestFolder.OnAirLine("録画中", 1040, 30, 120))
+        t.Write("reserve.txt", TestFolder.OnAirLine("録画中", 1040, Now.AddSeconds(-30), 120))
         Dim f As New NicojCatch.Form1()
         f.Show()
         TestFolder.WaitFor(Function() 共通変数.logtext1.Contains("ニコニコ実況コメントを取得中"), 15)
@@ -74,7 +74,7 @@ Public Class FormTests
         TestFolder.StartService()
         t.WriteIni()
         Dim start As Date = Now.AddSeconds(-30)
-        t.Write("reserve.txt", TestFolder.OnAirLine("再開", 1064, 30, 36))
+        t.Write("reserve.txt", TestFolder.OnAirLine("再開", 1064, start, 36))
         Dim start_unix As Integer = time2unix(New Date(start.Year, start.Month, start.Day, start.Hour, start.Minute, start.Second)) - 32400
         Dim jkl As String = "1216_03-再開 [jk5]1064(" & start_unix & ")1797390000.jkl"
         t.Write("jkl_on.txt", String.Join(",", 5, 1064, start_unix, start_unix + 36, jkl) & vbCrLf, "UTF-8")

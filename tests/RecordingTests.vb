@@ -4,7 +4,7 @@ Public Class RecordingTests
         Dim t As New TestFolder()
         TestFolder.StartService()
         t.WriteIni("first_comment_on=1", "jkl_fullwrite=1", "MEM_WRITE=1")
-        t.Write("reserve.txt", TestFolder.OnAirLine("録画テスト", 1024, 30, 36))
+        t.Write("reserve.txt", TestFolder.OnAirLine("録画テスト", 1024, Now.AddSeconds(-30), 36))
         ch_sid_load()
         set_parameter()
         Dim f As New NicojCatch.Form1()

@@ -17,8 +17,6 @@ Public Class StartupTests
         Assert.Equal(0, 共通変数.icon_blink)
         Assert.Equal(1, 共通変数.MEM_WRITE)
         Assert.Contains("【メモリ記録】", 共通変数.logtext1)
-        共通変数.MEM_WRITE = 0
-        共通変数.icon_blink = 1
     End Sub
 
     <Fact>

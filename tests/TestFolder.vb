@@ -21,6 +21,7 @@ Public Class TestFolder
         共通変数.margin_seconds = 0
         共通変数.margin_seconds_end = 0
         共通変数.MEM_WRITE = 0
+        共通変数.icon_blink = 1
         共通変数.Apri_END = 0
         共通変数.watcher = Nothing
         共通変数.ns = New nsstructure(共通変数.ns_volume) {}
@@ -54,10 +55,9 @@ Public Class TestFolder
     End Sub
 
     ''' <summary>
-    ''' A reservation on the service id's channel that began some seconds ago.
+    ''' A reservation on the service id's channel from start, length seconds long.
     ''' </summary>
-    Public Shared Function OnAirLine(ByVal title As String, ByVal sid As Integer, ByVal ago As Integer, ByVal length As Integer) As String
-        Dim start As Date = Now.AddSeconds(-ago)
+    Public Shared Function OnAirLine(ByVal title As String, ByVal sid As Integer, ByVal start As Date, ByVal length As Integer) As String
         Return ReserveLine(start.ToString("yyyy\/MM\/dd"), start.ToString("HH\:mm\:ss"), "0:" & (length \ 60).ToString("00") & ":" & (length Mod 60).ToString("00"), title, "", sid)
     End Function
 
