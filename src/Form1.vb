@@ -481,6 +481,8 @@ Public Class Form1
             Exit Sub
         End If
         Dim wcnt As Integer = 0
+        ' The list is rebuilt from this reading, so a file with no valid line leaves none.
+        reserve_list = Nothing
         For ddd = 0 To q.Length - 1
             Dim tmptmp As String = q(ddd)
             Dim s As String() = tmptmp.Split(CChar(vbTab))

@@ -40,6 +40,9 @@ Public Class FormTests
         TestFolder.WaitFor(Function() 共通変数.logtext1.Contains("reserve.txtの変更を感知しました"), 15)
         Assert.Equal("次の予約: 1/05 20:59 [jk1] 次の番組", f.NotifyIcon1.Text)
         TestFolder.WaitFor(Function() f.TextBox1.Text.Split(CChar(vbCr))(0).Contains("次の予約: ["), 5)
+        t.Write("reserve.txt", "")
+        TestFolder.WaitFor(Function() f.NotifyIcon1.Text = "NicoJcatch", 15)
+        Assert.Null(共通変数.reserve_list)
         f.Close()
     End Sub
 
