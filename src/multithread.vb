@@ -240,11 +240,11 @@ Module マルチスレッド
         Dim result As String = ""
         ' A fresh start requests the shared default backlog. Once a file name exists, only the
         ' caller's pastcomme is used, otherwise none, so the default backlog is not requested
-        ' again on reconnect.
+        ' again on reconnect. Like the default, it is sent negative: the last pastcomme comments.
         Dim past_comment As Integer = 共通変数.past_comment
         If filename.Length > 0 Or jklfilename.Length > 0 Then
             If pastcomme > 0 Then
-                past_comment = pastcomme
+                past_comment = 0 - pastcomme
             Else
                 past_comment = 0
             End If

@@ -36,6 +36,23 @@ Public Class RecordingTests
     End Sub
 
     <Fact>
+    Public Sub ReconnectAfterFourAsksForTheNewThreadsLastComments()
+        Dim t As New TestFolder()
+        TestFolder.StartService()
+        t.WriteIni()
+        read_ini()
+        TestFolder.Post(7, "四時一つ目", "四時二つ目")
+        Threading.Thread.Sleep(500)
+        Dim now_time As Integer = time2unix(Now) - 32400
+        Get_NicoJ_commnet("四時", "localhost", JkServer.JkServer.XmlPort, JkServer.JkServer.ThreadOf(7, Now), "jk7", now_time - 60, now_time + 2, "", "1797390000.txt", 0, 0, 50)
+
+        Dim lines As String() = File.ReadAllLines(Path.Combine(t.Path, "jk7", "1797390000.txt"))
+        Assert.Equal(2, lines.Length)
+        Assert.Contains(">四時一つ目</chat>", lines(0))
+        Assert.Contains(">四時二つ目</chat>", lines(1))
+    End Sub
+
+    <Fact>
     Public Sub FailedLookupLeavesTheSlotFailed()
         Dim t As New TestFolder()
         Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
