@@ -42,183 +42,187 @@ Public Class Form1
     End Sub
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         ' Reentrancy guard: a tick that arrives while the previous body is still running returns
-        ' at once. The flag is cleared only by the last line of this method.
+        ' at once. The flag is cleared in the Finally, so a body that throws does not stop later
+        ' ticks.
         If timer1now <> 0 Then
             Exit Sub
         End If
         timer1now = 1
-        Dim jk_status As String = "", tmp_status As String = "", tooltip_text_ As String = ""
-        Dim tt, now_time, t_unix As Integer, now_date As Date
-        ' Every timestamp here is time2unix minus 32400 s (9 h). startt and endt in reserve_list
-        ' and ns use the same shifted scale, so a comparison holds only when both sides subtract
-        ' it.
-        now_time = time2unix(Now) - 32400
+        Try
+            Dim jk_status As String = "", tmp_status As String = "", tooltip_text_ As String = ""
+            Dim tt, now_time, t_unix As Integer, now_date As Date
+            ' Every timestamp here is time2unix minus 32400 s (9 h). startt and endt in reserve_list
+            ' and ns use the same shifted scale, so a comparison holds only when both sides subtract
+            ' it.
+            now_time = time2unix(Now) - 32400
 
-        '【コメント取得中　timer】
-        tt = 0
+            '【コメント取得中　timer】
+            tt = 0
 
-        tmp_status = ""
-        For tt = 0 To ns_volume - 1
-            If ns(tt).on1 > 0 Then
-                jk_status += "jk" + ns(tt).jk_number.ToString + " "
-                tooltip_text_ += tmp_status + "[" + "jk" + ns(tt).jk_number.ToString + "] " + ns(tt).title
-                tmp_status = vbNewLine
-            End If
-        Next
-        If jk_status.Length > 0 Then
-            Label1.Text = "コメント取得中： " + jk_status
-
-            If icon_blink = 1 Then
-                If Now.Second Mod 2 = 0 Then
-                    NotifyIcon1.Icon = My.Resources.icon2
-                Else
-                    NotifyIcon1.Icon = My.Resources.icon3
+            tmp_status = ""
+            For tt = 0 To ns_volume - 1
+                If ns(tt).on1 > 0 Then
+                    jk_status += "jk" + ns(tt).jk_number.ToString + " "
+                    tooltip_text_ += tmp_status + "[" + "jk" + ns(tt).jk_number.ToString + "] " + ns(tt).title
+                    tmp_status = vbNewLine
                 End If
-            Else
-                NotifyIcon1.Icon = My.Resources.icon2
-            End If
-            icon_status = 1
+            Next
+            If jk_status.Length > 0 Then
+                Label1.Text = "コメント取得中： " + jk_status
 
-            Try
-                ' A long multi-line tooltip exceeds the NotifyIcon.Text limit. It then falls back
-                ' to the channel list, cut to 58 characters plus "..".
-                NotifyIcon1.Text = tooltip_text_
-            Catch ex As Exception
-                Try
-                    If jk_status.Length <= 60 Then
-                        NotifyIcon1.Text = jk_status
+                If icon_blink = 1 Then
+                    If Now.Second Mod 2 = 0 Then
+                        NotifyIcon1.Icon = My.Resources.icon2
                     Else
-                        NotifyIcon1.Text = jk_status.Substring(0, 58) + ".."
+                        NotifyIcon1.Icon = My.Resources.icon3
                     End If
-                Catch ex2 As Exception
-                    NotifyIcon1.Text = "NicoJcatch .."
-                End Try
-            End Try
+                Else
+                    NotifyIcon1.Icon = My.Resources.icon2
+                End If
+                icon_status = 1
 
-        ElseIf jk_status.Length = 0 Then
-            Label1.Text = "待機中" + jk_status
-            ' icon_status makes the idle icon be set once on the transition instead of on every
-            ' tick.
-            If icon_status = 1 Then
-                NotifyIcon1.Icon = My.Resources.icon1
-                icon_status = 0
-            End If
-
-        End If
-
-        now_date = Now
-        t_unix = time2unix(now_date) - 32400
-
-
-        '監視が機能していない場合はタイマーによる更新チェックに移行する
-        '毎時58分50秒
-        If (Minute(now_date) = 58 And Second(now_date) = 50 AndAlso _videopath_watcher_update > 0) Then
-
-            Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
-            If file_exist(reservetxt_path + "reserve.txt") = 1 Then
                 Try
-                    strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
-                    f_unix = time2unix(strnameToExamine) - 32400
+                    ' A long multi-line tooltip exceeds the NotifyIcon.Text limit. It then falls back
+                    ' to the channel list, cut to 58 characters plus "..".
+                    NotifyIcon1.Text = tooltip_text_
                 Catch ex As Exception
-
+                    Try
+                        If jk_status.Length <= 60 Then
+                            NotifyIcon1.Text = jk_status
+                        Else
+                            NotifyIcon1.Text = jk_status.Substring(0, 58) + ".."
+                        End If
+                    Catch ex2 As Exception
+                        NotifyIcon1.Text = "NicoJcatch .."
+                    End Try
                 End Try
+
+            ElseIf jk_status.Length = 0 Then
+                Label1.Text = "待機中" + jk_status
+                ' icon_status makes the idle icon be set once on the transition instead of on every
+                ' tick.
+                If icon_status = 1 Then
+                    NotifyIcon1.Icon = My.Resources.icon1
+                    icon_status = 0
+                End If
+
             End If
-            If f_unix = 0 Or Math.Abs(_videopath_watcher_update - f_unix) > 1800 Then
-                _videopath_watcher_update = 0
-                _videopath_check_update = f_unix
-                ' Setting watcher_lastdate to now makes the 4-second check below reload
-                ' reserve.txt on a later tick.
-                watcher_lastdate = now_date
-                log1write("【エラー】" + reservetxt_path + "reserve.txtは監視状態に無いようです。1分に1回の更新日時チェックに移行します。")
-                LabelError.Text = "【再起動推奨】reserve.txtは現在タイマーによる更新チェック中です"
+
+            now_date = Now
+            t_unix = time2unix(now_date) - 32400
+
+
+            '監視が機能していない場合はタイマーによる更新チェックに移行する
+            '毎時58分50秒
+            If (Minute(now_date) = 58 And Second(now_date) = 50 AndAlso _videopath_watcher_update > 0) Then
+
+                Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
+                If file_exist(reservetxt_path + "reserve.txt") = 1 Then
+                    Try
+                        strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
+                        f_unix = time2unix(strnameToExamine) - 32400
+                    Catch ex As Exception
+
+                    End Try
+                End If
+                If f_unix = 0 Or Math.Abs(_videopath_watcher_update - f_unix) > 1800 Then
+                    _videopath_watcher_update = 0
+                    _videopath_check_update = f_unix
+                    ' Setting watcher_lastdate to now makes the 4-second check below reload
+                    ' reserve.txt on a later tick.
+                    watcher_lastdate = now_date
+                    log1write("【エラー】" + reservetxt_path + "reserve.txtは監視状態に無いようです。1分に1回の更新日時チェックに移行します。")
+                    LabelError.Text = "【再起動推奨】reserve.txtは現在タイマーによる更新チェック中です"
+                End If
+
+            End If
+            ' Polling runs once a minute, at second 25, and only while _videopath_watcher_update is 0.
+            ' The next watcher event makes that value nonzero and ends polling.
+            If (Second(now_date) = 25 AndAlso _videopath_watcher_update = 0) Then
+                Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
+                If file_exist(reservetxt_path + "reserve.txt") = 1 Then
+                    Try
+                        strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
+
+                        f_unix = time2unix(strnameToExamine) - 32400
+                    Catch ex As Exception
+
+                    End Try
+                End If
+                If f_unix > 0 And _videopath_check_update <> f_unix Then
+                    '更新
+                    _videopath_check_update = f_unix
+                    watcher_lastdate = now_date
+                    log1write("【更新日時チェック】ファイル " + reservetxt_path + "reserve.txt の更新を検知しました")
+                    log1write("【再起動推奨】現在1分に1回の更新チェックをしています。再起動を推奨します。")
+                    LabelError.Text = "【再起動推奨】reserve.txtは現在タイマーによる更新チェック中です"
+                ElseIf f_unix = 0 Then
+                    LabelError.Text = "【エラー】reserve.txtは存在していないようです。"
+                End If
+            End If
+            'watcher_changedイベント発生時刻から4秒以上過ぎていたらreserve.txtを読み込み直す
+
+            If time2unix(Now) - 32400 - (time2unix(watcher_lastdate) - 32400) >= 4 Then
+                ' Reset to the sentinel before reading, so this reload fires once.
+                watcher_lastdate = CDate("2038/01/01")
+                logtext1 = Now + " reserve.txtの変更を感知しました。ログ取得予約を更新します。" + vbNewLine + logtext1
+                read_reservetxt()
             End If
 
-        End If
-        ' Polling runs once a minute, at second 25, and only while _videopath_watcher_update is 0.
-        ' The next watcher event makes that value nonzero and ends polling.
-        If (Second(now_date) = 25 AndAlso _videopath_watcher_update = 0) Then
-            Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
-            If file_exist(reservetxt_path + "reserve.txt") = 1 Then
-                Try
-                    strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
+            '放送時間内の予約があればコメント取得を開始する
 
-                    f_unix = time2unix(strnameToExamine) - 32400
-                Catch ex As Exception
+            now_time = time2unix(Now) - 32400
+            Dim target_series() As String = New String(2) {}
 
-                End Try
-            End If
-            If f_unix > 0 And _videopath_check_update <> f_unix Then
-                '更新
-                _videopath_check_update = f_unix
-                watcher_lastdate = now_date
-                log1write("【更新日時チェック】ファイル " + reservetxt_path + "reserve.txt の更新を検知しました")
-                log1write("【再起動推奨】現在1分に1回の更新チェックをしています。再起動を推奨します。")
-                LabelError.Text = "【再起動推奨】reserve.txtは現在タイマーによる更新チェック中です"
-            ElseIf f_unix = 0 Then
-                LabelError.Text = "【エラー】reserve.txtは存在していないようです。"
-            End If
-        End If
-        'watcher_changedイベント発生時刻から4秒以上過ぎていたらreserve.txtを読み込み直す
+            If reserve_list IsNot Nothing Then
+                For tt = 0 To reserve_list.Length - 1
+                    target_series(0) = ""
+                    target_series(1) = ""
 
-        If time2unix(Now) - 32400 - (time2unix(watcher_lastdate) - 32400) >= 4 Then
-            ' Reset to the sentinel before reading, so this reload fires once.
-            watcher_lastdate = CDate("2038/01/01")
-            logtext1 = Now + " reserve.txtの変更を感知しました。ログ取得予約を更新します。" + vbNewLine + logtext1
-            read_reservetxt()
-        End If
+                    If reserve_list(tt).jk_channel.Length > 0 And reserve_list(tt).jk_num > 0 Then
 
-        '放送時間内の予約があればコメント取得を開始する
+                        ' Half-open window: a reservation is active from startt up to, but not
+                        ' including, endt.
+                        If reserve_list(tt).startt <= now_time And now_time < reserve_list(tt).endt Then 'reserve_list(tt)放送時間内にある場合
+                            ' This runs for every in-window reservation before check_uid, so it
+                            ' extends ns_e of running slots even when no new slot starts. A result of
+                            ' 1 means the same sid and title already run under another uid.
+                            Dim result_flag4 As Integer = check_endt_long2(tt)
+                            If check_uid(reserve_list(tt).uid) = 1 And result_flag4 = 0 Then
 
-        now_time = time2unix(Now) - 32400
-        Dim target_series() As String = New String(2) {}
+                                target_series = CType(check_jkl_file(reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid), String())
 
-        If reserve_list IsNot Nothing Then
-            For tt = 0 To reserve_list.Length - 1
-                target_series(0) = ""
-                target_series(1) = ""
+                                Dim result_ns As Integer = get_ns_number(reserve_list(tt).jk_num, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid, reserve_list(tt).uid, reserve_list(tt).title) '番組テーブルに登録
 
-                If reserve_list(tt).jk_channel.Length > 0 And reserve_list(tt).jk_num > 0 Then
-
-                    ' Half-open window: a reservation is active from startt up to, but not
-                    ' including, endt.
-                    If reserve_list(tt).startt <= now_time And now_time < reserve_list(tt).endt Then 'reserve_list(tt)放送時間内にある場合
-                        ' This runs for every in-window reservation before check_uid, so it
-                        ' extends ns_e of running slots even when no new slot starts. A result of
-                        ' 1 means the same sid and title already run under another uid.
-                        Dim result_flag4 As Integer = check_endt_long2(tt)
-                        If check_uid(reserve_list(tt).uid) = 1 And result_flag4 = 0 Then
-
-                            target_series = CType(check_jkl_file(reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid), String())
-
-                            Dim result_ns As Integer = get_ns_number(reserve_list(tt).jk_num, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid, reserve_list(tt).uid, reserve_list(tt).title) '番組テーブルに登録
-
-                            ' Negative results: -1 no free slot, -2 the uid sits in a slot with
-                            ' on1 = -1, -3 the uid is already recording, -4 the sid already has 4
-                            ' recordings. Only -1 is logged here.
-                            If result_ns >= 0 Then
-                                ns(result_ns).jklfilename = target_series(0)
-                                Get_NicoJ_entry(reserve_list(tt).title, reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, target_series(0), target_series(1), result_ns)
-                            ElseIf result_ns = -1 Then
-                                logtext1 = Now + " 空いている録画スロットがありませんでした。" + vbNewLine + 共通変数.logtext1
+                                ' Negative results: -1 no free slot, -2 the uid sits in a slot with
+                                ' on1 = -1, -3 the uid is already recording, -4 the sid already has 4
+                                ' recordings. Only -1 is logged here.
+                                If result_ns >= 0 Then
+                                    ns(result_ns).jklfilename = target_series(0)
+                                    Get_NicoJ_entry(reserve_list(tt).title, reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, target_series(0), target_series(1), result_ns)
+                                ElseIf result_ns = -1 Then
+                                    logtext1 = Now + " 空いている録画スロットがありませんでした。" + vbNewLine + 共通変数.logtext1
+                                End If
                             End If
                         End If
                     End If
-                End If
-            Next
-        End If
-
-        'logtext1が変化している場合はviewを更新する
-
-        If logtext1 <> logtext1_temp Then
-            ' New lines are prepended, so cutting the tail keeps the newest 50000 characters.
-            If logtext1.Length > 50000 Then
-                logtext1 = logtext1.Substring(0, 50000)
+                Next
             End If
-            TextBox1.Text = 共通変数.logtext1
-            TextBox1.Refresh()
-            logtext1_temp = 共通変数.logtext1
-        End If
-        timer1now = 0
+
+            'logtext1が変化している場合はviewを更新する
+
+            If logtext1 <> logtext1_temp Then
+                ' New lines are prepended, so cutting the tail keeps the newest 50000 characters.
+                If logtext1.Length > 50000 Then
+                    logtext1 = logtext1.Substring(0, 50000)
+                End If
+                TextBox1.Text = 共通変数.logtext1
+                TextBox1.Refresh()
+                logtext1_temp = 共通変数.logtext1
+            End If
+        Finally
+            timer1now = 0
+        End Try
     End Sub
     Public Sub start_watch_folders()
         ' Only one watcher exists at a time. Later calls do nothing until stop_watch_folders

@@ -47,6 +47,23 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub ReloadGoesOnAfterATickThatThrew()
+        Dim t As New TestFolder()
+        t.WriteIni()
+        t.Write("reserve.txt", "2030/01/05" & vbTab & "21:00:00" & vbTab & "0:54:00" & vbTab & "短い行")
+        ch_sid_load()
+        set_parameter()
+        Dim f As New NicojCatch.Form1()
+        共通変数.watcher_lastdate = Now.AddSeconds(-5)
+        Assert.ThrowsAny(Of Exception)(Sub() TestFolder.Tick(f))
+        t.Write("reserve.txt", TestFolder.ReserveLine("2030/01/05", "21:00:00", "0:54:00", "次の番組", "", 1024))
+        共通変数.watcher_lastdate = Now.AddSeconds(-5)
+        TestFolder.Tick(f)
+        Assert.Single(共通変数.reserve_list)
+        f.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub ClosingWhileRecordingAsksAndSavesJklOnAndLog()
         Dim t As New TestFolder()
         TestFolder.StartService()
