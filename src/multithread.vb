@@ -297,6 +297,10 @@ Module マルチスレッド
             Dim result_str As String
             Dim errcode As Integer
             Dim encount As Integer
+            ' One decoder for the whole connection keeps a character whose bytes fall across two
+            ' reads; 2049 bytes decode to at most 2050 characters.
+            Dim utf8 As Decoder = Encoding.UTF8.GetDecoder()
+            Dim chars(2049) As Char
             Try
 
                 '接続成功だった場合？
@@ -305,9 +309,7 @@ Module マルチスレッド
                 Do
                     sisokutime2 = Now
                     now_time = time2unix(sisokutime2) - (60 * 60 * 9)
-                    ' New Byte(2048) holds 2049 bytes. The whole buffer is decoded rather than
-                    ' only bytesRead, so a fresh zeroed buffer on each read keeps old bytes out of
-                    ' the text.
+                    ' New Byte(2048) holds 2049 bytes. Only the bytesRead bytes are decoded.
                     buffer = New [Byte](2048) {}
                     ' This is today's 04:00:00 on the same shifted scale as now_time, plus 80
                     ' seconds. When a programme spans the switch, the read timeout below expires
@@ -332,7 +334,7 @@ Module マルチスレッド
                     ' A marker goes after every </chat> so Split yields one complete chat per
                     ' piece. A trailing incomplete piece is kept in str_next and prepended to the
                     ' next read; only the last such piece survives.
-                    byteData = Encoding.UTF8.GetString(buffer).Replace(vbNullChar, "").Replace("</chat>", "</chat><>-■=<>")
+                    byteData = New String(chars, 0, utf8.GetChars(buffer, 0, bytesRead, chars, 0)).Replace(vbNullChar, "").Replace("</chat>", "</chat><>-■=<>")
                     byteData = str_next & byteData
 
                     str_next = ""

@@ -41,15 +41,15 @@ Public Class RecordingTests
         TestFolder.StartService()
         t.WriteIni()
         read_ini()
-        TestFolder.Post(7, "四時一つ目", "四時二つ目")
+        ' Fifty comments come back in one burst, so characters fall across the socket reads.
+        Dim texts As String() = Enumerable.Range(1, 50).Select(Function(i) "四時" & i & "　今夜の放送もとても面白かったですね、また来週も楽しみにしています。").ToArray()
+        TestFolder.Post(7, texts)
         Threading.Thread.Sleep(500)
         Dim now_time As Integer = time2unix(Now) - 32400
         Get_NicoJ_commnet("四時", "localhost", JkServer.JkServer.XmlPort, JkServer.JkServer.ThreadOf(7, Now), "jk7", now_time - 60, now_time + 2, "", "1797390000.txt", 0, 0, 50)
 
         Dim lines As String() = File.ReadAllLines(Path.Combine(t.Path, "jk7", "1797390000.txt"))
-        Assert.Equal(2, lines.Length)
-        Assert.Contains(">四時一つ目</chat>", lines(0))
-        Assert.Contains(">四時二つ目</chat>", lines(1))
+        Assert.Equal(texts.Select(Function(text) ">" & text & "</chat>"), lines.Select(Function(line) line.Substring(line.IndexOf(">"))))
     End Sub
 
     <Fact>
