@@ -477,7 +477,8 @@ Module マルチスレッド
                     err2 = "ファイルの書き出しに失敗しました。"
                 End If
             End If
-            If MEM_WRITE = 1 Then
+            ' With no file name yet no comment has come, so there is nothing to write.
+            If MEM_WRITE = 1 And filename.Length > 0 Then
                 errcode = 0
                 Do
                     ' nsid -1 makes write_comment go to disk even in memory mode.

@@ -53,6 +53,24 @@ Public Class RecordingTests
     End Sub
 
     <Fact>
+    Public Sub InMemoryModeADisconnectBeforeAnyCommentIsNoWriteError()
+        Dim t As New TestFolder()
+        t.WriteIni("MEM_WRITE=1")
+        read_ini()
+        Dim closing As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closing.Start()
+        Dim server As Task = Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = closing.AcceptTcpClient()
+                    client.GetStream().Read(New Byte(199) {}, 0, 200)
+                End Using
+            End Sub)
+        Dim now_time As Integer = time2unix(Now) - 32400
+        Assert.Equal("5", Get_NicoJ_commnet("切断", "127.0.0.1", CType(closing.LocalEndpoint, Net.IPEndPoint).Port, "1", "jk1", now_time - 10, now_time + 60, "", "", 0, 0, 0))
+        closing.Stop()
+    End Sub
+
+    <Fact>
     Public Sub FailedLookupLeavesTheSlotFailed()
         Dim t As New TestFolder()
         Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
