@@ -240,9 +240,9 @@ Module ライブラリ
         Dim count As Integer = 0
         Dim i As Integer = 0
         i = html.IndexOf(s)
-        Do While i > 0
+        Do While i >= 0
             count = count + 1
-            i = html.IndexOf(s, i + 2)
+            i = html.IndexOf(s, i + s.Length)
         Loop
         Return count
     End Function
