@@ -143,11 +143,14 @@ Module ライブラリ
                 realurl = res.ResponseUri.ToString()
                 statusCode = res.StatusCode
                 statusDescription = res.StatusDescription
+                res.Close()
             Else
                 realurl = ""
                 statusCode = 0
                 statusDescription = ex.Message.ToString
             End If
+        Finally
+            If response IsNot Nothing Then response.Close()
         End Try
 
         If statusCode = 200 Then
