@@ -90,7 +90,7 @@ Module ライブラリ
         Dim data_len As Integer
 
         data_len = Len(strdat)
-        If startpos > 0 Then strdat = Mid(strdat, startpos, data_len - startpos)
+        If startpos > 0 Then strdat = Mid(strdat, startpos, data_len - startpos + 1)
         data_len = Len(strdat)
         spos = InStr(strdat, findstr)
         If spos > 0 Then
