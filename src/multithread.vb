@@ -756,10 +756,10 @@ Module マルチスレッド
             End If
             If err1 = 0 Then
                 Try
-                    Dim writer As New StreamWriter(jklpath & jk_channel & "\" & filename, True, Encoding.GetEncoding("UTF-8"))
-                    writer.Write(allxmlstr)
+                    Using writer As New StreamWriter(jklpath & jk_channel & "\" & filename, True, Encoding.GetEncoding("UTF-8"))
+                        writer.Write(allxmlstr)
 
-                    writer.Close()
+                    End Using
 
                     result = 1
                 Catch ex As Exception
@@ -804,7 +804,7 @@ Module マルチスレッド
         txtfilename = check_txtfile(jk_channel, txtfilename)
 
         jklfilename = ""
-        Dim writer As StreamWriter
+        Dim writer As StreamWriter = Nothing
         Dim err100 As Integer
         jklfilename = keta2(datetimesta.Month.ToString) + keta2(datetimesta.Day.ToString) + "_" + keta2(datetimesta.Hour.ToString) + "-" + title + " [" + jk_channel + "]" + ns(nsid).sid.ToString + "(" + (startt + margin_seconds).ToString + ")" + txtfilename.ToString + ".jkl"
 
@@ -824,6 +824,8 @@ Module マルチスレッド
             err100 = 1
         Catch ex As Exception
             err100 = 0
+        Finally
+            If writer IsNot Nothing Then writer.Close()
         End Try
 
 
