@@ -333,9 +333,10 @@ Module マルチスレッド
 
                     ' A marker goes after every </chat> so Split yields one complete chat per
                     ' piece. A trailing incomplete piece is kept in str_next and prepended to the
-                    ' next read; only the last such piece survives.
-                    byteData = New String(chars, 0, utf8.GetChars(buffer, 0, bytesRead, chars, 0)).Replace(vbNullChar, "").Replace("</chat>", "</chat><>-■=<>")
-                    byteData = str_next & byteData
+                    ' next read before the markers go in, so a </chat> split between two reads
+                    ' gets one too; only the last such piece survives.
+                    byteData = New String(chars, 0, utf8.GetChars(buffer, 0, bytesRead, chars, 0)).Replace(vbNullChar, "")
+                    byteData = (str_next & byteData).Replace("</chat>", "</chat><>-■=<>")
 
                     str_next = ""
                     dataSplit = Split(byteData, "<>-■=<>")

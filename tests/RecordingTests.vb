@@ -57,17 +57,23 @@ Public Class RecordingTests
         Dim t As New TestFolder()
         t.WriteIni("MEM_WRITE=1")
         read_ini()
-        Dim closing As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        closing.Start()
-        Dim server As Task = Task.Run(
-            Sub()
-                Using client As Net.Sockets.TcpClient = closing.AcceptTcpClient()
-                    client.GetStream().Read(New Byte(199) {}, 0, 200)
-                End Using
-            End Sub)
         Dim now_time As Integer = time2unix(Now) - 32400
-        Assert.Equal("5", Get_NicoJ_commnet("切断", "127.0.0.1", CType(closing.LocalEndpoint, Net.IPEndPoint).Port, "1", "jk1", now_time - 10, now_time + 60, "", "", 0, 0, 0))
-        closing.Stop()
+        Assert.Equal("5", Get_NicoJ_commnet("切断", "127.0.0.1", TestFolder.ServeOnce(), "1", "jk1", now_time - 10, now_time + 60, "", "", 0, 0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub ChatsAreKeptWhenAReadEndsInsideAnEndTag()
+        Dim t As New TestFolder()
+        t.WriteIni()
+        read_ini()
+        Dim first As String = "<chat thread=""1"" no=""1"" date=""1797390000"">一つ目</chat>"
+        Dim second As String = "<chat thread=""1"" no=""2"" date=""1797390000"">二つ目</chat>"
+        ' The first read ends inside the first chat's "</chat>".
+        Dim port As Integer = TestFolder.ServeOnce(first.Substring(0, 48), first.Substring(48) & vbNullChar & second & vbNullChar)
+        Dim now_time As Integer = time2unix(Now) - 32400
+        Get_NicoJ_commnet("分割", "127.0.0.1", port, "1", "jk1", now_time - 10, now_time + 60, "", "1797390000.txt", 0, 0, 0)
+
+        Assert.Equal({first, second}, File.ReadAllLines(Path.Combine(t.Path, "jk1", "1797390000.txt")))
     End Sub
 
     <Fact>

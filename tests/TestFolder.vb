@@ -55,6 +55,28 @@ Public Class TestFolder
     End Sub
 
     ''' <summary>
+    ''' A comment server for one connection: it reads the thread request, sends each part as its
+    ''' own packet, then closes. Returns its port.
+    ''' </summary>
+    Public Shared Function ServeOnce(ByVal ParamArray parts() As String) As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                    client.GetStream().Read(New Byte(199) {}, 0, 200)
+                    For Each part As String In parts
+                        Dim data As Byte() = Encoding.UTF8.GetBytes(part)
+                        client.GetStream().Write(data, 0, data.Length)
+                        Threading.Thread.Sleep(300)
+                    Next
+                End Using
+                listener.Stop()
+            End Sub)
+        Return CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
+    ''' <summary>
     ''' A reservation on the service id's channel from start, length seconds long.
     ''' </summary>
     Public Shared Function OnAirLine(ByVal title As String, ByVal sid As Integer, ByVal start As Date, ByVal length As Integer) As String
