@@ -469,7 +469,7 @@ Public Class Form1
         Dim ddd, ddd3 As Integer
         next1.startt = 2147400000
         next2.startt = 2147400000
-        Dim q As String() = CType(file2line(reservetxt_path + "reserve.txt", "shift_jis"), String())
+        Dim q As String() = file2line(reservetxt_path + "reserve.txt", "shift_jis")
 
         Dim returnbuf, tmpbuf As String
         Dim tmp_startt As String
@@ -488,8 +488,7 @@ Public Class Form1
         ' The list is rebuilt from this reading, so a file with no valid line leaves none.
         reserve_list = Nothing
         For ddd = 0 To q.Length - 1
-            Dim tmptmp As String = q(ddd)
-            Dim s As String() = tmptmp.Split(CChar(vbTab))
+            Dim s As String() = q(ddd).Split(CChar(vbTab))
 
 
             ' A "(" suffix on the date field is dropped before parsing.
@@ -611,7 +610,7 @@ Public Class Form1
         ' only when jk number, sid, startt and endt all match exactly, so a stale line matches
         ' only the same reservation. The start is compared without margin_seconds, which is picked
         ' anew at each start when unset.
-        line2 = CType(file2line("jkl_on.txt", "UTF-8"), String())
+        line2 = file2line("jkl_on.txt", "UTF-8")
 
         jk_number = CInt(Val(jk_channel.Replace("jk", "")))
         If jk_number > 0 AndAlso line2 IsNot Nothing Then

@@ -52,10 +52,8 @@ Module マルチスレッド
         Dim retryflag As Integer
         Dim err1 As Integer = 0
 
-        Dim err2 As String
         Dim errcode As Integer = -1
 
-        Dim txtfilename As String = ""
         Dim old_thread As String = ""
 
         If filename.Length > 0 Or jklfilename.Length > 0 Then
@@ -174,20 +172,20 @@ Module マルチスレッド
 
             logtext1 = Now & " [" & jk_channel & "] " & "【取得失敗】" & title & " " & "ニコニコ実況サーバーに接続できませんでした。" & vbCrLf & err1 & vbCrLf & logtext1
 
-            result = "-" & 1.ToString
+            result = "-1"
             ns(nsid).on1 = -1
         ElseIf old_thread.Length > 0 Then
 
             logtext1 = Now & " [" & jk_channel & "] " & "【取得失敗】" & title & " " & "コメント取得中にエラーが発生しました。 " & vbCrLf & old_thread & vbCrLf & logtext1
-            result = "-" & 2.ToString
+            result = "-2"
             ns(nsid).on1 = -1
         ElseIf jklfilename.Length = 0 Then
             logtext1 = Now & " [" & jk_channel & "] " & "【取得完了】" & title & " " & "コメントが1件もありませんでした。" & vbCrLf & logtext1
 
-            result = "-" & 3.ToString
+            result = "-3"
         Else
             logtext1 = Now & " [" & jk_channel & "] " & "【取得完了】" & title & " " & "のコメント取得が完了しました。" & vbCrLf & logtext1
-            result = 1.ToString
+            result = "1"
 
         End If
         ' on1 stays -1 after a failure; otherwise it is reset to 0.
@@ -255,10 +253,8 @@ Module マルチスレッド
         Dim now_time As Integer = time2unix(Now)
         Dim sisokutime2 As DateTime = Now
         Dim comesta As Integer = 0
-        Dim txtfilename As String
-        Dim enCommand1 As String
         Dim serverName As String
-        Dim sendxml As Object
+        Dim sendxml As String
 
         Dim old_thread As String = ""
         Dim port As Integer
@@ -273,7 +269,7 @@ Module マルチスレッド
 
 
         Try
-            Dim sender As New TcpClient(serverName, Int32.Parse(port.ToString))
+            Dim sender As New TcpClient(serverName, port)
             ns(nsid).ns = sender.GetStream()
 
             logtext1 = Now & " [" & jk_channel & "] " & "ニコニコ実況サーバー(thread=" & thread & ")に接続しました" & vbCrLf & logtext1
@@ -839,13 +835,11 @@ Module マルチスレッド
     ''' </summary>
     Public Function dummy_first_xml(ByVal jk_channel As String, ByVal title As String, ByVal startt As Integer, ByVal endt As Integer, ByVal s As String, ByVal nsid As Integer) As String
         Dim result_str4 As String
-        Dim result_str5 As String = ""
 
         Dim date1 As String = Instr_pickup(s, "date=""", """", 0, )
         Dim thread As String = Instr_pickup(s, "thread=""", """", 0, )
         result_str4 = "<chat abone=""1"" thread=""" + thread + """ no="""" vpos="""" date=""" + date1 + """ mail=""shita"" user_id=""NicoJcatch"">【ログ】" + CStr(unix2time(startt + 32400 + margin_seconds)) + " " + title + " [" + jk_channel + "]" + ns(nsid).sid.ToString + "(" + (startt + margin_seconds).ToString + "-" + (endt - margin_seconds_end).ToString + ")</chat>"
-        result_str5 = result_str4
-        Return result_str5
+        Return result_str4
     End Function
 
 

@@ -52,10 +52,8 @@ Module ライブラリ
     ''' formats. Example: 86400 gives one day after the 1970 epoch.
     ''' </summary>
     Public Function unix2time(ByVal u As Integer) As Date
-        Dim dat As Integer
         Dim s As Date
-        dat = u
-        s = New Date(1970, 1, 1, 0, 0, 0, 0).AddSeconds(dat)
+        s = New Date(1970, 1, 1, 0, 0, 0, 0).AddSeconds(u)
         Return CDate(s.ToShortDateString & " " & s.ToLongTimeString)
     End Function
 
@@ -147,7 +145,7 @@ Module ライブラリ
             Else
                 realurl = ""
                 statusCode = 0
-                statusDescription = ex.Message.ToString
+                statusDescription = ex.Message
             End If
         Finally
             If response IsNot Nothing Then response.Close()
@@ -175,7 +173,6 @@ Module ライブラリ
     ''' stay readable as file names.
     ''' </summary>
     Public Function filenamefix(ByVal s As String) As String
-        Dim h As String = ""
         s = s.Replace("\", "￥")
         s = s.Replace("/", "／")
         s = s.Replace(":", "：")
@@ -185,8 +182,7 @@ Module ライブラリ
         s = s.Replace("<", "＜")
         s = s.Replace(">", "＞")
         s = s.Replace("|", "｜")
-        h = s
-        Return h
+        Return s
     End Function
 
     ''' <summary>

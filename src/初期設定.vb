@@ -85,25 +85,25 @@ Module 初期設定
             Next
             Select Case t1(0)
                 Case "nicojk_path"
-                    jklpath = t1(1).ToString()
+                    jklpath = t1(1)
                     read_count = read_count + 1
                 Case "reservetxt_path"
-                    reservetxt_path = t1(1).ToString()
+                    reservetxt_path = t1(1)
                     read_count = read_count + 1
                 Case "first_comment_on"
-                    first_comment_on = Val(t1(1).ToString())
+                    first_comment_on = Val(t1(1))
                     read_count = read_count + 1
                 Case "testmode"
-                    testmode = Val(t1(1).ToString())
+                    testmode = Val(t1(1))
                     read_count = read_count + 1
                 Case "jkl_fullwrite"
-                    jkl_fullwrite = Val(t1(1).ToString())
+                    jkl_fullwrite = Val(t1(1))
                     read_count = read_count + 1
                 Case "margin_seconds"
-                    margin_seconds = Val(t1(1).ToString())
+                    margin_seconds = Val(t1(1))
                     read_count = read_count + 1
                 Case "margin_seconds_end"
-                    margin_seconds_end = Val(t1(1).ToString())
+                    margin_seconds_end = Val(t1(1))
                     read_count = read_count + 1
                 Case "edcb_flag13_ng", "EDCB_flag13_NG"
                     ' Brackets are stripped so "{5,6}", "(5,6)" and "5,6" all give 5 and 6.
@@ -120,15 +120,15 @@ Module 初期設定
                     End If
                     read_count = read_count + 1
                 Case "past_comment"
-                    past_comment = -Val(t1(1).ToString())
+                    past_comment = -Val(t1(1))
                     read_count = read_count + 1
                 Case "icon_blink"
-                    icon_blink = Val(t1(1).ToString())
+                    icon_blink = Val(t1(1))
                     read_count = read_count + 1
                 ' This key is not counted in read_count, so it does not help meet the minimum
                 ' checked in set_parameter.
                 Case "MEM_WRITE"
-                    MEM_WRITE = Val(t1(1).ToString())
+                    MEM_WRITE = Val(t1(1))
                     If MEM_WRITE = 1 Then
                         log1write("【メモリ記録】コメントデータはメモリ上に記録されスレッド終了後ファイルに書き込まれます")
                     End If
