@@ -37,7 +37,7 @@ Public Class Form1
         start_watch_folders()
         ' The file's last-write time at startup serves as the first watcher time for the hourly
         ' check.
-        _videopath_watcher_update = time2unix(reservetxt_date) - 32400
+        _reservetxt_watcher_update = time2unix(reservetxt_date) - 32400
         Timer1.Enabled = True
     End Sub
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
@@ -114,20 +114,20 @@ Public Class Form1
 
             '監視が機能していない場合はタイマーによる更新チェックに移行する
             '毎時58分50秒
-            If (Minute(now_date) = 58 And Second(now_date) = 50 AndAlso _videopath_watcher_update > 0) Then
+            If (Minute(now_date) = 58 And Second(now_date) = 50 AndAlso _reservetxt_watcher_update > 0) Then
 
-                Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
+                Dim reservetxt_lastwrite As Date = unix2time(32400), f_unix As Integer = 0
                 If file_exist(reservetxt_path + "reserve.txt") = 1 Then
                     Try
-                        strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
-                        f_unix = time2unix(strnameToExamine) - 32400
+                        reservetxt_lastwrite = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
+                        f_unix = time2unix(reservetxt_lastwrite) - 32400
                     Catch ex As Exception
 
                     End Try
                 End If
-                If f_unix = 0 Or Math.Abs(_videopath_watcher_update - f_unix) > 1800 Then
-                    _videopath_watcher_update = 0
-                    _videopath_check_update = f_unix
+                If f_unix = 0 Or Math.Abs(_reservetxt_watcher_update - f_unix) > 1800 Then
+                    _reservetxt_watcher_update = 0
+                    _reservetxt_check_update = f_unix
                     ' Setting watcher_lastdate to now makes the 4-second check below reload
                     ' reserve.txt on a later tick.
                     watcher_lastdate = now_date
@@ -136,22 +136,22 @@ Public Class Form1
                 End If
 
             End If
-            ' Polling runs once a minute, at second 25, and only while _videopath_watcher_update is 0.
+            ' Polling runs once a minute, at second 25, and only while _reservetxt_watcher_update is 0.
             ' The next watcher event makes that value nonzero and ends polling.
-            If (Second(now_date) = 25 AndAlso _videopath_watcher_update = 0) Then
-                Dim strnameToExamine As Date = unix2time(32400), f_unix As Integer = 0
+            If (Second(now_date) = 25 AndAlso _reservetxt_watcher_update = 0) Then
+                Dim reservetxt_lastwrite As Date = unix2time(32400), f_unix As Integer = 0
                 If file_exist(reservetxt_path + "reserve.txt") = 1 Then
                     Try
-                        strnameToExamine = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
+                        reservetxt_lastwrite = IO.File.GetLastWriteTime(reservetxt_path + "reserve.txt")
 
-                        f_unix = time2unix(strnameToExamine) - 32400
+                        f_unix = time2unix(reservetxt_lastwrite) - 32400
                     Catch ex As Exception
 
                     End Try
                 End If
-                If f_unix > 0 And _videopath_check_update <> f_unix Then
+                If f_unix > 0 And _reservetxt_check_update <> f_unix Then
                     '更新
-                    _videopath_check_update = f_unix
+                    _reservetxt_check_update = f_unix
                     watcher_lastdate = now_date
                     log1write("【更新日時チェック】ファイル " + reservetxt_path + "reserve.txt の更新を検知しました")
                     log1write("【再起動推奨】現在1分に1回の更新チェックをしています。再起動を推奨します。")
@@ -172,12 +172,12 @@ Public Class Form1
             '放送時間内の予約があればコメント取得を開始する
 
             now_time = time2unix(Now) - 32400
-            Dim target_series() As String = New String(2) {}
+            Dim resume_files() As String = New String(2) {}
 
             If reserve_list IsNot Nothing Then
                 For tt = 0 To reserve_list.Length - 1
-                    target_series(0) = ""
-                    target_series(1) = ""
+                    resume_files(0) = ""
+                    resume_files(1) = ""
 
                     If reserve_list(tt).jk_channel.Length > 0 And reserve_list(tt).jk_num > 0 Then
 
@@ -190,7 +190,7 @@ Public Class Form1
                             Dim result_flag4 As Integer = check_endt_long2(tt)
                             If check_uid(reserve_list(tt).uid) = 1 And result_flag4 = 0 Then
 
-                                target_series = CType(check_jkl_file(reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid), String())
+                                resume_files = CType(check_jkl_file(reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid), String())
 
                                 Dim result_ns As Integer = get_ns_number(reserve_list(tt).jk_num, reserve_list(tt).startt, reserve_list(tt).endt, reserve_list(tt).sid, reserve_list(tt).uid, reserve_list(tt).title) '番組テーブルに登録
 
@@ -198,8 +198,8 @@ Public Class Form1
                                 ' on1 = -1, -3 the uid is already recording, -4 the sid already has 4
                                 ' recordings. Only -1 is logged here.
                                 If result_ns >= 0 Then
-                                    ns(result_ns).jklfilename = target_series(0)
-                                    Get_NicoJ_entry(reserve_list(tt).title, reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, target_series(0), target_series(1), result_ns)
+                                    ns(result_ns).jklfilename = resume_files(0)
+                                    Get_NicoJ_entry(reserve_list(tt).title, reserve_list(tt).jk_channel, reserve_list(tt).startt, reserve_list(tt).endt, resume_files(0), resume_files(1), result_ns)
                                 ElseIf result_ns = -1 Then
                                     logtext1 = Now + " 空いている録画スロットがありませんでした。" + vbNewLine + 共通変数.logtext1
                                 End If
@@ -252,12 +252,12 @@ Public Class Form1
         ByVal e As System.IO.FileSystemEventArgs)
         ' This only records the time. The reload itself happens in Timer1_Tick 4 s later.
         watcher_lastdate = Now
-        _videopath_watcher_update = time2unix(Now) - 32400
+        _reservetxt_watcher_update = time2unix(Now) - 32400
 
         ' A watcher event shows that watching works again, so the polling state and its warning
         ' are cleared.
-        If _videopath_check_update > 0 Then
-            _videopath_check_update = 0
+        If _reservetxt_check_update > 0 Then
+            _reservetxt_check_update = 0
             LabelError.Text = "　"
         End If
     End Sub
@@ -472,12 +472,12 @@ Public Class Form1
         Dim q As String() = file2line(reservetxt_path + "reserve.txt", "shift_jis")
 
         Dim returnbuf, tmpbuf As String
-        Dim tmp_startt As String
+        Dim tmp_duration As String
         Dim d1, d2 As Date
         returnbuf = ""
         d2 = Now
         Dim tmp_now_time As Integer = time2unix(d2) - 32400
-        Dim tmp_sid As Integer
+        Dim flag13_ok As Integer
 
         If q Is Nothing Then
             '読み込めない場合
@@ -509,8 +509,8 @@ Public Class Form1
             End Try
 
             If time2unix(d1) > 1000000000 Then
-                tmp_startt = s(2)
-                Dim t As String() = tmp_startt.Split(CChar(":"))
+                tmp_duration = s(2)
+                Dim t As String() = tmp_duration.Split(CChar(":"))
 
                 If t.Length = 3 Then
                     d2 = d1
@@ -523,17 +523,17 @@ Public Class Form1
                     tmpbuf = s(7) + time2unix(d1).ToString
 
                     'flag13ngかチェック
-                    tmp_sid = 1
+                    flag13_ok = 1
                     ' Reservations whose field 12 equals any value in edcb_flag13_ng are left out.
                     If edcb_flag13_ng.Length > 0 Then
                         For ddd3 = 0 To edcb_flag13_ng.Length - 1
                             If Val(s(12)) = edcb_flag13_ng(ddd3) Then
-                                tmp_sid = 0
+                                flag13_ok = 0
                             End If
                         Next
                     End If
 
-                    If tmp_sid = 1 Then
+                    If flag13_ok = 1 Then
 
                         ReDim Preserve reserve_list(wcnt)
                         ' The station name is trimmed and made full-width to match the full-width
@@ -777,7 +777,7 @@ Public Class Form1
                 str2file("jkl_on.txt", jkl_on, "UTF-8")
             End If
 
-            Dim now_time As Integer = 0
+            Dim still_running As Integer = 0
             Label1.Text = "終了中.."
             Label1.Refresh()
 
@@ -798,13 +798,13 @@ Public Class Form1
             ' Waits up to 111 × 100 ms, about 11 s, for every slot's on1 to drop to 0. This loop
             ' only polls, never clears on1, and blocks the UI thread while waiting.
             For ddd = 0 To 110
-                now_time = 0
+                still_running = 0
                 For ddd2 = 0 To ns_volume - 1
                     If ns(ddd2).on1 > 0 Then
-                        now_time = 1
+                        still_running = 1
                     End If
                 Next
-                If now_time = 0 Then
+                If still_running = 0 Then
                     Exit For
                 End If
 

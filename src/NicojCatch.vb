@@ -16,8 +16,8 @@ Module 共通変数
     Public logtext1 As String = ""
     Public logtext1_temp As String = ""
     Public reservetxt_date As Date
-    Public _videopath_watcher_update As Integer
-    Public _videopath_check_update As Integer
+    Public _reservetxt_watcher_update As Integer
+    Public _reservetxt_check_update As Integer
     Public watcher_lastdate As Date
     '設定ファイルいらん値
     Public timer1count As Integer = 0

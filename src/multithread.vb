@@ -199,7 +199,7 @@ Module マルチスレッド
     End Function
 
     Public Function Get_NicoJ_ip(ByRef jk_channel As String, ByRef ms_url As String, ByRef ms_port As Integer, ByRef ms_thread As String) As Integer
-        Dim dummyflag As Integer = 1
+        Dim result As Integer = 1
         Dim dataStr1 As String = ""
 
         Dim tm As DateTime = Now()
@@ -213,7 +213,7 @@ Module マルチスレッド
             ms_port = Val(Instr_pickup(dataStr1, "&ms_port=", "&", , ))
             ms_thread = Instr_pickup(dataStr1, "thread_id=", "&", , )
         Catch e As Exception
-            dummyflag = 0
+            result = 0
 
             logtext1 = Now & " [" & jk_channel & "] " & e.Message & vbCrLf & logtext1
 
@@ -228,9 +228,9 @@ Module マルチスレッド
                 logtext1 = Now & "thread = " & ms_thread & vbCrLf & logtext1
                 logtext1 = Now & "==================" & vbCrLf & logtext1
             End If
-            dummyflag = 0
+            result = 0
         End If
-        Return dummyflag
+        Return result
     End Function
 
     Public Function Get_NicoJ_commnet(ByVal title As String, ByVal ms_url As String, ByVal ms_port As Integer, ByVal ms_thread As String, ByVal jk_channel As String, ByVal startt As Integer, ByVal endt As Integer, ByRef jklfilename As String, ByRef filename As String, ByVal nsid As Integer, ByRef check_cut4 As Integer, ByVal pastcomme As Integer) As String
@@ -634,12 +634,12 @@ Module マルチスレッド
                     ' Each saved comment has one date=" attribute, so this counts comments. The
                     ' synthetic first line is subtracted when first_comment_on = 1, never going
                     ' below 0.
-                    Dim test_count As Integer = countstr(textvalue, "date=""")
+                    Dim comment_count As Integer = countstr(textvalue, "date=""")
                     If first_comment_on = 1 Then
-                        test_count -= 1
+                        comment_count -= 1
                     End If
-                    If test_count < 0 Then
-                        test_count = 0
+                    If comment_count < 0 Then
+                        comment_count = 0
                     End If
 
                     Dim fast_date As String = Instr_pickup(textvalue, "date=""", """", , )
@@ -653,9 +653,9 @@ Module マルチスレッド
                     ' only the header with count and first/last dates; mode 1 puts all comment
                     ' text after it.
                     If jkl_fullwrite = 0 Then
-                        textvalue = "<channel=""" + jk_channel + """ m_count=""" + test_count.ToString + """ m_start=""" + fast_date + """ m_end=""" + last_date + """>" + vbCrLf
+                        textvalue = "<channel=""" + jk_channel + """ m_count=""" + comment_count.ToString + """ m_start=""" + fast_date + """ m_end=""" + last_date + """>" + vbCrLf
                     ElseIf jkl_fullwrite = 1 Then
-                        textvalue = "<channel=""" + jk_channel + """ m_count=""" + test_count.ToString + """ m_start=""" + fast_date + """ m_end=""" + last_date + """>" + vbCrLf + textvalue
+                        textvalue = "<channel=""" + jk_channel + """ m_count=""" + comment_count.ToString + """ m_start=""" + fast_date + """ m_end=""" + last_date + """>" + vbCrLf + textvalue
 
                     End If
 
