@@ -31,7 +31,7 @@ Public Class SlotTests
         共通変数.ns(0).title = "終わった番組"
         共通変数.ns(0).endt = now_time - 601
         共通変数.ns(1).on1 = -1
-        共通変数.ns(1).endt = now_time - 600
+        共通変数.ns(1).endt = now_time - 590
         Assert.Equal(0, Claim(1024, "new"))
         Assert.Equal("new", 共通変数.ns(0).uid)
         Assert.Equal(-1, 共通変数.ns(1).on1)
